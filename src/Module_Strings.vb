@@ -14,9 +14,9 @@ Module Module_Strings
             Else
                 results = 0
             End If
-        ElseIf InStr(s, "-") Then
-            str1 = Mid(s, 1, InStr(s, "-") - 1)
-            str2 = Mid(s, InStr(s, "-") + 1)
+        ElseIf InStr(2, s, "-") And Not s Like "*[*/]-*" Then   '先頭と「*」「/」の後の「-」は符号
+            str1 = Mid(s, 1, InStr(2, s, "-") - 1)
+            str2 = Mid(s, InStr(2, s, "-") + 1)
             If IsNumeric(str1) And IsNumeric(str2) Then
                 results = Val(str1) - Val(str2)
             Else

@@ -74,6 +74,9 @@ Public Class Module1Tests
     <InlineData("42.5", 42.5)>
     <InlineData("a*4", 0.0)>
     <InlineData("5/0", 0.0)>
+    <InlineData("-5", -5.0)>
+    <InlineData("-7-10", -17.0)>
+    <InlineData("-2*-3", 6.0)>
     Public Sub ValueOfTwoStringEvaluatesEachOperator(ByVal s As String, ByVal expected As Double)
         Assert.Equal(expected, ValueOfTwoString(s))
     End Sub
