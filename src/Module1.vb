@@ -59,22 +59,22 @@ Module Module1
         Dim objWMIService = GetObject("winmgmts:")
         Dim colAdapters = objWMIService.ExecQuery(selectString)
 
-        Dim strNourlA As String = ""
+        Dim strAdapters As String = ""
         For Each objAdapter In colAdapters
-            strNourlA &= objAdapter.MACAddress & "," & objAdapter.Name & vbCr & vbLf
+            strAdapters &= objAdapter.MACAddress & "," & objAdapter.Name & vbCr & vbLf
         Next
 
-        Dim mydir As DriveInfo
-        Dim strDirs As String = "" 'drives"
-        For Each mydir In System.IO.DriveInfo.GetDrives()
-            Dim myType As System.IO.DriveType = mydir.DriveType()
-            strDirs += vbCrLf + mydir.Name & "," & myType.ToString
-        Next mydir
+        Dim myDrive As DriveInfo
+        Dim strDrives As String = ""
+        For Each myDrive In System.IO.DriveInfo.GetDrives()
+            Dim myType As System.IO.DriveType = myDrive.DriveType()
+            strDrives += vbCrLf + myDrive.Name & "," & myType.ToString
+        Next myDrive
         Dim i As Integer
         For i = 0 To Environment.GetLogicalDrives.Length - 1
-            strDirs += vbCrLf + "Get Logical Drives," & Format(i, "0") & Environment.GetLogicalDrives()(i)
+            strDrives += vbCrLf + "Get Logical Drives," & Format(i, "0") & Environment.GetLogicalDrives()(i)
         Next
-        getPCinfos = MyInfo & vbCrLf & strNourlA & "Drive Infomation;" & strDirs & vbCrLf & "File End"
+        getPCinfos = MyInfo & vbCrLf & strAdapters & "Drive Infomation;" & strDrives & vbCrLf & "File End"
     End Function
 
     Private Function CheckLicense() As Integer
