@@ -43,15 +43,15 @@ Module Module1
 
         MyInfo = "OS," & Environment.OSVersion.ToString
         MyInfo += vbCrLf + "Version," & Environment.Version.ToString
-        MyInfo += vbCrLf + "User Name," & Environment.UserName.ToString
+        MyInfo += vbCrLf + "User Name," & Environment.UserName
         MyInfo += vbCrLf + "User Interactive," & Environment.UserInteractive.ToString
         MyInfo += vbCrLf + "Processor Number," & Environment.ProcessorCount.ToString
-        MyInfo += vbCrLf + "Computer Name," & Environment.MachineName.ToString
-        MyInfo += vbCrLf + "System Root," & Environment.SystemDirectory.ToString
+        MyInfo += vbCrLf + "Computer Name," & Environment.MachineName
+        MyInfo += vbCrLf + "System Root," & Environment.SystemDirectory
         MyInfo += vbCrLf + "Run Time," & Mid(Environment.TickCount / (60 * 60 * 1000), 1, 5) & ",Hours"
-        MyInfo += vbCrLf + "NetBIOS name," & Environment.MachineName.ToString
-        MyInfo += vbCrLf + "Current Directory," & Environment.CurrentDirectory.ToString
-        MyInfo += vbCrLf + "User Domain Name," & Environment.UserDomainName.ToString
+        MyInfo += vbCrLf + "NetBIOS name," & Environment.MachineName
+        MyInfo += vbCrLf + "Current Directory," & Environment.CurrentDirectory
+        MyInfo += vbCrLf + "User Domain Name," & Environment.UserDomainName
         MyInfo += vbCrLf + "Working Set(byte)," & Format(Environment.WorkingSet, "0,000,000")
 
         Dim selectString As String = "SELECT * FROM Win32_NetworkAdapter WHERE MACAddress IS NOT NULL"
@@ -67,8 +67,7 @@ Module Module1
         Dim myDrive As DriveInfo
         Dim strDrives As String = ""
         For Each myDrive In System.IO.DriveInfo.GetDrives()
-            Dim myType As System.IO.DriveType = myDrive.DriveType()
-            strDrives += vbCrLf + myDrive.Name & "," & myType.ToString
+            strDrives += vbCrLf + myDrive.Name & "," & myDrive.DriveType.ToString
         Next myDrive
         Dim i As Integer
         For i = 0 To Environment.GetLogicalDrives.Length - 1
